@@ -13,14 +13,21 @@ Partial Public Class Program
 
         Dim portName As String = AutoDetectPrinterPort()
         If String.IsNullOrEmpty(portName) Then
-            Console.WriteLine("No printer port found; defaulting to LPT1")
+            System.Console.WriteLine("No printer port found; defaulting to LPT1")
             portName = "LPT1"
         Else
-            Console.WriteLine($"Auto-detected printer port: {portName}")
+            System.Console.WriteLine($"Auto-detected printer port: {portName}")
         End If
 
         CreateHostBuilder(args, portName).Build().Run()
     End Sub
+
+    Private Shared Function AutoDetectPrinterPort() As String
+        For Each name As String In SerialPort.GetPortNames()
+            If IsPortAvailable(name) Then Return name
+        Next
+        Return Nothing
+    End Function
 
     Private Shared Function IsPortAvailable(portName As String) As Boolean
         ' Any failure to open, such as a missing or busy port, counts as unavailable.
