@@ -42,7 +42,7 @@ Public Class ReceiptPrinterService
 
     Public Sub New(logger As ILogger(Of ReceiptPrinterService), portName As String)
         _logger = logger
-        _portName = "USB"
+        _portName = portName
     End Sub
 
     Public Structure DOCINFOA
@@ -67,7 +67,7 @@ Public Class ReceiptPrinterService
 
             Dim startInfo As New System.Diagnostics.ProcessStartInfo() With {
                 .FileName = "netsh",
-                .Arguments = $"http add urlacl url={url} user=Everyone",
+                .Arguments = $"http add urlacl url={url} user=""{System.Security.Principal.WindowsIdentity.GetCurrent().Name}""",
                 .UseShellExecute = True,
                 .Verb = "runas", ' Request elevation
                 .WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden,
@@ -343,10 +343,10 @@ Public Class ReceiptPrinterService
         If data Is Nothing Then Return
 
         ' Set default values for missing fields in Retail data
-        If String.IsNullOrEmpty(data.OfficeName) Then data.OfficeName = "Mysuru H.O (570001)"
+        If String.IsNullOrEmpty(data.OfficeName) Then data.OfficeName = "UNKNOWN OFFICE"
         If String.IsNullOrEmpty(data.CounterNo) Then data.CounterNo = "12"
-        If String.IsNullOrEmpty(data.RetailSerRefNo) Then data.RetailSerRefNo = "2126055130062524933"
-        If String.IsNullOrEmpty(data.ServiceName) Then data.ServiceName = "Gangajal (250 ml)"
+        If String.IsNullOrEmpty(data.RetailSerRefNo) Then data.RetailSerRefNo = "NO REF NO"
+        If String.IsNullOrEmpty(data.ServiceName) Then data.ServiceName = "UNKNOWN SERVICE"
         If String.IsNullOrEmpty(data.PaymentMode) Then data.PaymentMode = "CA"
         If String.IsNullOrEmpty(data.Website) Then data.Website = "www.indiapost.gov.in"
     End Sub
@@ -479,7 +479,7 @@ Public Class ReceiptPrinterService
                 End Try
             Else
                 ' Direct write to the configured port
-                Using sw As New StreamWriter(_portName, False, System.Text.Encoding.UTF8)
+                Using sw As New StreamWriter(_portName, False, System.Text.Encoding.GetEncoding(437))
                     sw.Write(content)
                     sw.Flush()
                 End Using

@@ -21,7 +21,9 @@ Public Class JobTests
             .type = "speed-post",
             .speedPostData = New With {.articleNumber = "EA123456789IN", .amount = 100, .cgst = "9", .sgst = "0", .totalAmount = 118}}))
         Assert.Equal(200, reply.Status)
+        Assert.Contains("Initializing printer on: LPT1", String.Join(vbLf, _service.Output))
         Dim receipt = _service.Receipt()
+        Assert.StartsWith("UNKNOWN OFFICE ", receipt)
         Assert.Contains("**EA123456789IN**", receipt)
         Assert.Contains("Coll. Amt: 118.00", receipt)
         Assert.Contains("Base Amt: 100.00, CGST:9.00", receipt)

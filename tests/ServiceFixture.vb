@@ -5,12 +5,14 @@ Public Class ServiceFixture
 
     Public ReadOnly Client As New HttpClient With {.BaseAddress = New Uri("http://localhost:5001/")}
     Public ReadOnly WorkDir As String = Directory.CreateTempSubdirectory("receipt-printer-").FullName
+    Public ReadOnly Output As New Concurrent.ConcurrentQueue(Of String)
     Private ReadOnly _service As Process
 
     Public Sub New()
         Dim startInfo As New ProcessStartInfo("dotnet") With {.WorkingDirectory = WorkDir, .RedirectStandardOutput = True}
         startInfo.ArgumentList.Add(Path.Combine(AppContext.BaseDirectory, "ReceiptPrinterReceiptPrinter.dll"))
         _service = Process.Start(startInfo)
+        AddHandler _service.OutputDataReceived, Sub(sender, e) Output.Enqueue(e.Data)
         _service.BeginOutputReadLine()
         For attempt As Integer = 1 To 60
             Try
@@ -33,8 +35,9 @@ Public Class ServiceFixture
         Return (CInt(response.StatusCode), json, response)
     End Function
 
+    ' The bytes as the printer gets them, with nothing such as a byte-order mark taken away.
     Public Function Receipt() As String
-        Return File.ReadAllText(Path.Combine(WorkDir, "LPT1"))
+        Return Encoding.Latin1.GetString(File.ReadAllBytes(Path.Combine(WorkDir, "LPT1")))
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
