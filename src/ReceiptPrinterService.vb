@@ -519,14 +519,14 @@ Public Class ReceiptPrinterService
                                                    _logger.LogInformation("PrintPage event triggered - starting to render content")
 
                                                    ' Draw all lines
-                                                   Using consolasFont As New Font("Courier New", 8.5F, FontStyle.Regular)
-                                                       Dim lineHeight As Single = consolasFont.GetHeight(e.Graphics)
+                                                   Using courierFont As New Font("Courier New", 8.5F, FontStyle.Regular)
+                                                       Dim lineHeight As Single = courierFont.GetHeight(e.Graphics)
 
                                                        _logger.LogInformation($"Font height: {lineHeight}, rendering {lines.Length} lines")
 
                                                        For i As Integer = 0 To lines.Length - 1
                                                            If Not String.IsNullOrEmpty(lines(i)) Then
-                                                               e.Graphics.DrawString(lines(i), consolasFont, Brushes.Black, 0, i * lineHeight)
+                                                               e.Graphics.DrawString(lines(i), courierFont, Brushes.Black, 0, i * lineHeight)
                                                            End If
                                                        Next
                                                    End Using
@@ -625,7 +625,7 @@ Public Class ReceiptPrinterService
             httpListener.Start()
             resolvedUrl = preferredUrl
             _logger.LogInformation($"Receipt Printer HTTP listener started successfully on {preferredUrl}")
-        Catch availabilityEx As HttpListenerException When availabilityEx.ErrorCode = 5 ' Access denied
+        Catch accessDeniedEx As HttpListenerException When accessDeniedEx.ErrorCode = 5 ' Access denied
             _logger.LogInformation("Access denied for preferred URL, attempting to resolve...")
 
             ' Close the failed listener
